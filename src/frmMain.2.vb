@@ -40,7 +40,7 @@ Partial Public Class frmMain
         Dim bytTemp() As Byte
 
         Dim strTypeID As String
-        Dim strStagingConnection As String
+        Dim strStagingConnection As String = DataController.ConnectionString
 
         ' Set connection strings  
         cmdSrcDocuments.Connection = conSrc

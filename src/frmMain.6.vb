@@ -574,6 +574,7 @@ Partial Public Class frmMain
             ' check if it's not copied already
             If Not System.IO.File.Exists(sourcePath & "\" & imageFile) Then
                 sourceImageList.CopyTo(sourcePath & "\" & imageFile)
+                System.IO.File.AppendAllText(sourcePath & "schema.ini", strHeader)
             End If
 
             strSQL = "SELECT * FROM " & imageFile & ""

@@ -914,8 +914,8 @@ Partial Public Class frmMain
 
                     With objInst
 
-                        .Name = strInstrumentType
-                        .Code = strInstrumentType
+                        .Name = strInstrumentName
+                        .Code = strInstrumentName
                         .BookTypeID = 0
                         .Party1 = String.Empty
                         .Party2 = String.Empty
@@ -924,7 +924,7 @@ Partial Public Class frmMain
 
                     DataController.Instruments.StoreInstrument(objInst)
 
-                    WriteLogEntry(strDocNum & "> Instrument not found. Added new instrument using code " & strInstrumentType & " for the name and code fields.")
+                    WriteLogEntry(strDocNum & "> Instrument not found. Added new instrument using code " & strInstrumentName & " for the name and code fields.")
 
                     lngInstID = GetInstIDByCode(conDest, strInstrumentName)
 
