@@ -682,7 +682,7 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub txtDestDatabase_Leave(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub txtDestDatabase_Leave(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtDestDatabase.Leave
         ' see if the source connection is good, if it is, then assume
         ' that the database was restored correctly and then execute the
         ' Table structure creation
@@ -698,14 +698,14 @@ Partial Public Class frmMain
 
 #Region "FileSystem"
 
-    Private Sub btnImageBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub btnImageBrowse_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnImageBrowse.Click
         If dlgFolder.ShowDialog = Windows.Forms.DialogResult.OK Then
             txtSrcImages.Text = dlgFolder.SelectedPath
         End If
 
     End Sub
 
-    Private Sub RadioButton1_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub RadioButton1_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RadioButton1.CheckedChanged
 
     End Sub
 
