@@ -22,7 +22,7 @@ Partial Public Class frmMain
     End Sub
 
     ''' <summary>Opens MelbeLix.log beside the program, adding to what earlier runs wrote.</summary>
-    Friend Sub OpenLog()
+    Private Sub OpenLog()
         mLogWriter = New IO.StreamWriter(IO.Path.Combine(Application.StartupPath, "MelbeLix.log"), True)
     End Sub
 

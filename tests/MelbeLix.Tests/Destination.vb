@@ -21,13 +21,20 @@ Public Class Destination
                 "@Path", ResourcePath)
     End Sub
 
-    ''' <summary>An ODBC connection, opened as the program opens it, on a folder of this project's test data.</summary>
-    Public Shared Function OpenSource(ByVal strFolder As String) As OdbcConnection
-        Dim conSource As New OdbcConnection("Driver=FreeTDS;Server=localhost;Port=" & Port & ";Database=" & strFolder & _
+    ''' <summary>An ODBC connection, opened as the program opens it, on a stand-in database or a folder of text files.</summary>
+    Public Shared Function OpenSource(ByVal strDatabase As String) As OdbcConnection
+        Dim conSource As New OdbcConnection("Driver=FreeTDS;Server=localhost;Port=" & Port & ";Database=" & strDatabase & _
                                             ";TDS_Version=7.4;MARS_Connection=Yes;UID=sa;PWD=x")
         conSource.Open()
         Return conSource
     End Function
+
+    ''' <summary>A document already converted: department Land, its record date and its instrument's book and page.</summary>
+    Public Sub AddDocument(ByVal strDocNumber As String, ByVal datRecorded As Date, ByVal strBook As String, ByVal strPage As String)
+        Execute("INSERT INTO Documents (DocNumber, DepartmentID, RecordDateTime) VALUES (@Number, 1, @Recorded); " & _
+                "INSERT INTO DocInstruments (DocID, InstrumentID, Book, Page) VALUES (IDENT_CURRENT('Documents'), 1, @Book, @Page)", _
+                "@Number", strDocNumber, "@Recorded", datRecorded, "@Book", strBook, "@Page", strPage)
+    End Sub
 
     Public Function Open() As SqlConnection
         Dim conDest As New SqlConnection(ConnectionString)
