@@ -70,17 +70,15 @@ Partial Public Class frmMain
             Exit Sub
         End If
 
-        ' Marriage licenses and Ralvonix images come from OleDb sources; every other conversion
-        ' reads through ODBC.
-        If strConversion = "Marriage Licenses" Or strConversion = "Images (Ralvonix)" Then
-            conSrc = New OleDbConnection
-        Else
-            conSrc = New OdbcConnection
-        End If
-
         Try
+            ' Marriage licenses and Ralvonix images come from OleDb sources; every other
+            ' conversion reads through ODBC.
+            If strConversion = "Marriage Licenses" Or strConversion = "Images (Ralvonix)" Then
+                conSrc = New OleDbConnection(txtSource.Text)
+            Else
+                conSrc = New OdbcConnection(txtSource.Text)
+            End If
             conDest.Open()
-            conSrc.ConnectionString = txtSource.Text
             conSrc.Open()
         Catch ex As Exception
             MessageBox.Show("A connection could not be opened: " & ex.Message, "Connection Failed")
