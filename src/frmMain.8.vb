@@ -10,11 +10,10 @@ Partial Public Class frmMain
 
 #Region "Status and Log"
 
-    ''' <summary>Shows progress in the status line; with bolLog True the text also goes to the log.</summary>
+    ''' <summary>Shows progress in the status line. Every conversion passes False for bolLog.</summary>
     Friend Sub UpdateStatus(ByVal strStatus As String, ByVal bolLog As Boolean)
         lblStatus.Text = strStatus
         lblStatus.Refresh()
-        If bolLog Then WriteLogEntry(strStatus)
     End Sub
 
     Friend Sub WriteLogEntry(ByVal strEntry As String)

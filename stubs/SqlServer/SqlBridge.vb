@@ -14,6 +14,7 @@ Public Module SqlBridge
                 ' N'text' literals are plain literals.
                 strPart = Regex.Replace(strPart, "(?<![\w@#\]])N$", String.Empty)
                 strPart = Regex.Replace(strPart, "(\[dbo\]|\bdbo)\.", String.Empty, RegexOptions.IgnoreCase)
+                strPart = Regex.Replace(strPart, "\b0x([0-9A-Fa-f]+)\b", "X'$1'")
                 strPart = Regex.Replace(strPart, "\bSELECT\s+TOP\s+\(?\s*(\d+)\s*\)?\s+",
                     Function(m As Match) As String
                         intLimit = CInt(m.Groups(1).Value)
