@@ -122,9 +122,13 @@ Public Class TdsSession
         If intNameLength = &HFFFF Then
             intProc = rdrRpc.ReadUInt16()
         Else
-            intProc = Array.IndexOf({"sp_executesql", "sp_prepare", "sp_execute", "sp_prepexec", "", "sp_unprepare"}, _
-                rdrRpc.ReadChars(intNameLength).ToLowerInvariant()) + 10
-            If intProc = 14 Then intProc = 9
+            Select Case rdrRpc.ReadChars(intNameLength).ToLowerInvariant()
+                Case "sp_executesql" : intProc = 10
+                Case "sp_prepare" : intProc = 11
+                Case "sp_execute" : intProc = 12
+                Case "sp_prepexec" : intProc = 13
+                Case "sp_unprepare" : intProc = 15
+            End Select
         End If
         rdrRpc.ReadUInt16()
         Dim lstNames As New List(Of String)

@@ -28,11 +28,6 @@ Public Class TdsResponse
         mWriter.Write(bytData)
     End Sub
 
-    Private Sub WriteBVarChar(ByVal strText As String)
-        mWriter.Write(CByte(strText.Length))
-        mWriter.Write(Encoding.Unicode.GetBytes(strText))
-    End Sub
-
     ''' <summary>A token whose body starts with its own 2-byte length.</summary>
     Private Sub WriteSized(ByVal bytToken As Byte, ByVal bytBody() As Byte)
         mWriter.Write(bytToken)
@@ -106,7 +101,7 @@ Public Class TdsResponse
     Public Sub ReturnValue(ByVal strName As String, ByVal intValue As Integer)
         mWriter.Write(CByte(&HAC))
         mWriter.Write(CUShort(0))
-        WriteBVarChar(strName)
+        BodyBVarChar(mWriter, strName)
         mWriter.Write(CByte(1))
         mWriter.Write(0)
         mWriter.Write(CUShort(0))
@@ -131,7 +126,7 @@ Public Class TdsResponse
                     mWriter.Write(New Byte() {&HE7, &H40, &H1F})
                     mWriter.Write(mCollation)
             End Select
-            WriteBVarChar(objSet.Names(intColumn))
+            BodyBVarChar(mWriter, objSet.Names(intColumn))
         Next
     End Sub
 
