@@ -121,9 +121,9 @@ Partial Public Class frmMain
             strSourceTable = String.Empty
             strSQL = "SELECT DOCUMENTDATA FROM DOCUMENTDATA WHERE DOCUMENTID = '" & SqlSafe(strDocID) & "'"
             cmdSrcStorage.CommandText = strSQL
-            bytTemp = cmdSrcStorage.ExecuteScalar
-            ' No row in DOCUMENTDATA makes ExecuteScalar return Nothing, and the content is then
-            ' assumed to be in DOCUMENTDATA2.
+            bytTemp = TryCast(cmdSrcStorage.ExecuteScalar, Byte())
+            ' No row in DOCUMENTDATA, or a null content column, gives Nothing, and the content is
+            ' then assumed to be in DOCUMENTDATA2.
             If bytTemp Is Nothing Then
                 strSourceTable = "DOCUMENTDATA2"
             Else
@@ -132,7 +132,7 @@ Partial Public Class frmMain
             ' For documents in DOCUMENTDATA, this repeats the first lookup.
             strSQL = "SELECT DOCUMENTDATA FROM " & strSourceTable & " WHERE DOCUMENTID = '" & SqlSafe(strDocID) & "'"
             cmdSrcStorage.CommandText = strSQL
-            bytTemp = cmdSrcStorage.ExecuteScalar
+            bytTemp = TryCast(cmdSrcStorage.ExecuteScalar, Byte())
             dtmLastSaved = Now()
             strDateLastSaved = dtmLastSaved.ToShortDateString
             strLastSavedContent = Now().ToShortDateString
@@ -144,6 +144,7 @@ Partial Public Class frmMain
         cmdSrcDocuments.Dispose()
         cmdDestDocument.Dispose()
         cmdDest.Dispose()
+        conStagingData.Close()
     End Sub
 #End Region
 End Class

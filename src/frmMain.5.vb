@@ -987,8 +987,9 @@ Partial Public Class frmMain
 
         Loop
 
-        ' Only the commands are disposed here. The connections stay open for the caller that
-        ' passed them in.
+        ' Only the reader and the commands are released here. The connections stay open for the
+        ' caller that passed them in.
+        rdr.Close()
         cmdNames.Dispose()
         cmdParents.Dispose()
         cmdInsertNames.Dispose()

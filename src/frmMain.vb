@@ -489,6 +489,7 @@ Partial Public Class frmMain
 
                         strReturnToZip4 = Trim(datRead(strCurBlock))
                         strReturnToPostal = strReturnToPostal & "-" & strReturnToZip4
+                        recDataItem.SingleValue = strReturnToPostal     ' still the ReturnZip item
 
                     End If
 

@@ -53,7 +53,7 @@ Public Class ConversionTests
     Public Sub ConvertDocsStoresDocumentsReceiptsEventLogsAndInstruments()
         Dim objDest As New Destination
         Convert(objDest, Sub(frm, conSrc, conDest) frm.ConvertDocs(conSrc, conDest))
-        CollectionAssert.AreEqual({"1001|2|SMITH TITLE|12 MAIN ST|SUITE 4|CHEYENNE|WY|82001", "1002|1||||||", "1003|3||||||"}, _
+        CollectionAssert.AreEqual({"1001|2|SMITH TITLE|12 MAIN ST|SUITE 4|CHEYENNE|WY|82001-1234", "1002|1||||||", "1003|3||||||"}, _
             objDest.Rows("SELECT DocNumber, Pages, ReturnTo, ReturnAddress1, ReturnAddress2, ReturnCity, ReturnState, ReturnZip FROM Documents ORDER BY DocNumber"))
         StringAssert.StartsWith("ADDITIONAL RETURN ADDRESS INFO: ATTN BOB" & Environment.NewLine & "CORRECTED DEED ", objDest.Rows("SELECT Notes FROM Documents WHERE DocNumber = '1001'")(0))
         CollectionAssert.AreEqual({"CO000001|35", "CO000002|10"}, objDest.Rows("SELECT ReceiptNumber, Amount FROM Receipts ORDER BY ReceiptID"))
@@ -180,7 +180,9 @@ Public Class ConversionTests
                           "CREATE TABLE DOCUMENTDATA2 (DOCUMENTID nvarchar(20), DOCUMENTDATA varbinary(max)); " & _
                           "INSERT INTO DOCUMENT VALUES ('D1', 'Deed', 'application/idoc', 'docupro', '2010-01-02 10:00', 'docupro', '2010-01-03 11:00'); " & _
                           "INSERT INTO DOCUMENT VALUES ('D2', 'Lien', 'application/idoc2', 'clerk', '2010-02-02 10:00', 'clerk', '2010-02-03 11:00'); " & _
-                          "INSERT INTO DOCUMENTDATA VALUES ('D1', @Data); INSERT INTO DOCUMENTDATA2 VALUES ('D2', @Data)", "@Data", New Byte() {1, 2, 3})
+                          "INSERT INTO DOCUMENT VALUES ('D3', 'Plat', 'application/idoc', 'clerk', '2010-03-02 10:00', 'clerk', '2010-03-03 11:00'); " & _
+                          "INSERT INTO DOCUMENTDATA VALUES ('D1', @Data); INSERT INTO DOCUMENTDATA2 VALUES ('D2', @Data); " & _
+                          "INSERT INTO DOCUMENTDATA VALUES ('D3', NULL)", "@Data", New Byte() {1, 2, 3})
         Assert.DoesNotThrow(Sub() Convert(objDest, Sub(frm, conSrc, conDest) frm.ConvertOracleDocs(conSrc, conDest), strSource:=objOracle.Name))
     End Sub
 
