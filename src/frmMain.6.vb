@@ -284,7 +284,7 @@ Partial Public Class frmMain
 
             ' Rows whose party is not found are skipped without a log entry.
             If PartyID <> 0 Then
-                If ((Address1 & Address2 & City & State <> "") And ((Zip <> "") Or (Zip <> "00000-0000"))) Then
+                If ((Address1 & Address2 & City & State <> "") And ((Zip <> "") And (Zip <> "00000-0000"))) Then
                     strSQL = "INSERT INTO PartyAddresses ([PartyID], [Address1], [Address2], [City], [State], [Zip]) VALUES (" & _
                                      PartyID & ", '" & _
                                      SqlSafe(Address1) & "', '" & _
@@ -476,6 +476,7 @@ Partial Public Class frmMain
             End If
         Loop
 
+        drData.Close()
         cmdDestination.Dispose()
         cmdSource.Dispose()
 
@@ -538,8 +539,8 @@ Partial Public Class frmMain
         ' look for source image lists
         For Each sourceImageList As System.IO.FileInfo In dirSource.GetFiles("*.000", System.IO.SearchOption.AllDirectories)
 
-            ' get the image path
-            sourceImageFolder = dirSource.FullName
+            ' get the image path: the TIFs lie beside their list
+            sourceImageFolder = sourceImageList.DirectoryName
 
             ' get the image file
             Dim imageFile As String = sourceImageList.Name
@@ -582,6 +583,8 @@ Partial Public Class frmMain
 
             daData.SelectCommand = cmdSource
 
+            ' only this list's rows
+            tblData.Clear()
             daData.Fill(tblData)
 
             ' loop through
@@ -628,7 +631,7 @@ Partial Public Class frmMain
                     System.IO.Directory.CreateDirectory(subfolder)
                 End If
 
-                ' Only the top source folder is searched, so a TIF in a subfolder is never
+                ' Only the list's own folder is searched, so a TIF in another folder is never
                 ' matched. The name comparison is exact, and the first match ends the search.
                 For Each sourceImage As System.IO.FileInfo In dir.GetFiles("*.TIF", System.IO.SearchOption.TopDirectoryOnly)
 

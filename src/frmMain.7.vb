@@ -164,7 +164,7 @@ Partial Public Class frmMain
                                         Try
                                             IO.File.Copy(fiNextChild.FullName, sImageFileDest & "\" & sNewName, True)
                                         Catch ex As Exception
-                                            WriteLogEntry("Overwriting file " & sNewName)
+                                            WriteLogEntry("Could not overwrite file " & sNewName & ": " & ex.Message)
                                         End Try
 
                                     Else
@@ -220,6 +220,7 @@ Partial Public Class frmMain
             sSearchableText = 0
         End If
 
+        dr.Close()
         cmdSrc.Dispose()
         cmdDest.Dispose()
 
@@ -350,10 +351,12 @@ Partial Public Class frmMain
                     iDeptID = GetDepartmentID(conDest, sDepartment)
                 End If
                 sSQL = "INSERT INTO Documents (DocNumber, DepartmentID, RecordDateTime, CreateDateTime) " &
-                    "VALUES ('" & Replace(sDocNo, "'", "''") & "', " & iDeptID & ", " &
-                        "'" & dRecordDateDoc & "', '" &
-                        Now.ToShortDateString & " " & Now.ToShortTimeString & "')"
+                    "VALUES ('" & Replace(sDocNo, "'", "''") & "', " & iDeptID & ", @RecordDateTime, @CreateDateTime)"
                 cmdDest.CommandText = sSQL
+                ' Dates go as parameters, so the server reads them the same in every culture.
+                cmdDest.Parameters.Clear()
+                cmdDest.Parameters.AddWithValue("@RecordDateTime", dRecordDateDoc)
+                cmdDest.Parameters.AddWithValue("@CreateDateTime", Now)
                 ' All inserts for a new document share this Try. A failure part way leaves the
                 ' earlier rows in place and is logged as one message.
                 Try
@@ -377,11 +380,11 @@ Partial Public Class frmMain
                     Dim Page As String = ""
 
                     sSQL = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [Workstation]) " &
-                        "VALUES ('Document Created', " & 1 & ", " &
-                            "'" & Now.ToLongTimeString & " " & Now.ToShortDateString & "', " &
+                        "VALUES ('Document Created', " & 1 & ", @EventDateTime, " &
                                 "'Document was converted into Document Pro.', " &
                                 2 & ", " & iDocID & ", '" & GetMachineName() & "')"
                     cmdDest.CommandText = sSQL
+                    cmdDest.Parameters.AddWithValue("@EventDateTime", Now)
                     cmdDest.ExecuteNonQuery()
 
                     sSQL = "INSERT INTO DocInstruments ([DocID], [InstrumentID], [Book], [Page], [IsPrimary]) " &
@@ -395,6 +398,8 @@ Partial Public Class frmMain
                     WriteLogEntry("Could not complete document creation for document " & sDocNo)
                 End Try
                 iDocID = GetDocID(conDest, sDocNo)
+                ' A document that could not be created gets no pages; its files stay for a rerun.
+                If iDocID = 0 Then Continue Do
             End If
             'get the existing record date so that we can build the Image path
             dRecordDate = GetRecordDate(conDest, iDocID)
@@ -425,7 +430,7 @@ Partial Public Class frmMain
                             Try
                                 IO.File.Copy(FilePath & myimgfrom, sImageFileDest & "\" & sNewName, True)
                             Catch ex As Exception
-                                WriteLogEntry("Overwriting file " & sNewName)
+                                WriteLogEntry("Could not overwrite file " & sNewName & ": " & ex.Message)
                             End Try
                         Else
                             IO.File.Copy(FilePath & myimgfrom, sImageFileDest & "\" & sNewName, True)
@@ -450,8 +455,8 @@ Partial Public Class frmMain
                 End If
 
                 ' This runs after the original page is placed, so an existing redacted file
-                ' replaces it under the same name. The redacted file is then deleted from the
-                ' redac folder.
+                ' replaces it under the same name. Once copied, the redacted file is deleted from
+                ' the redac folder; a copy that fails is logged and the redacted file kept.
                 sRedacName = String.Empty
                 sSQL = "SELECT RedactName FROM rvvrnpf.csv WHERE OriginalName = '" & Replace(myimgfrom, "'", "''") & "'"
                 cmdRemove.CommandText = sSQL
@@ -462,10 +467,10 @@ Partial Public Class frmMain
                         ' redact exists, then copy and delete the original original file
                         Try
                             IO.File.Copy(FilePath & "redac\" & sRedacName, sImageFileDest & "\" & sNewName, True)
+                            IO.File.Delete(FilePath & "redac\" & sRedacName)
                         Catch ex As Exception
-
+                            WriteLogEntry(sNewName & " could not take redaction " & sRedacName & ": " & ex.Message)
                         End Try
-                        IO.File.Delete(FilePath & "redac\" & sRedacName)
                     End If
                 End If
                 ' now add in a new image record
@@ -618,7 +623,7 @@ Partial Public Class frmMain
                             Try
                                 IO.File.Copy(FilePath & sImageBase, sImageFileDest & "\" & sNewName, True)
                             Catch ex As Exception
-                                WriteLogEntry("Overwriting file " & sNewName)
+                                WriteLogEntry("Could not overwrite file " & sNewName & ": " & ex.Message)
                             End Try
                         Else
                             IO.File.Copy(FilePath & sImageBase, sImageFileDest & "\" & sNewName, True)
@@ -650,10 +655,10 @@ Partial Public Class frmMain
                             ' redact exists, then copy and delete the original 
                             Try
                                 IO.File.Copy(FilePath & "redac\" & sRedacName, sImageFileDest & "\" & sNewName, True)
+                                IO.File.Delete(FilePath & "redac\" & sRedacName)
                             Catch ex As Exception
-
+                                WriteLogEntry(sNewName & " could not take redaction " & sRedacName & ": " & ex.Message)
                             End Try
-                            IO.File.Delete(FilePath & "redac\" & sRedacName)
                         End If
                     End If
                     ' now add in a new image record

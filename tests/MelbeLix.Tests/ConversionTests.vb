@@ -116,17 +116,27 @@ Public Class ConversionTests
             objDest.Rows("SELECT RelatedDocID, DocID, RelatedDocNumber, RelatedBook, RelatedPage FROM RelatedDocs ORDER BY RelatedDocsID"))
     End Sub
 
+    ''' <summary>Run on a source without MARS, which stays free for the next command afterwards.</summary>
     <Test>
     Public Sub ConvertAssessorNumbersStoresEachParcelOnceAndSkipsEmptyParcels()
         Dim objDest As New Destination
         objDest.AddDocument("1001", #3/5/2001#, "100", "15")
         objDest.AddDocument("1002", #3/6/2001#, "100", "16")
-        Convert(objDest, Sub(frm, conSrc, conDest) frm.ConvertAssessorNumbers(conSrc, conDest))
+        Convert(objDest, Sub(frm, conSrc, conDest)
+                             Using conPlain As New OdbcConnection(conSrc.ConnectionString.Replace(";MARS_Connection=Yes", String.Empty))
+                                 conPlain.Open()
+                                 frm.ConvertAssessorNumbers(conPlain, conDest)
+                                 Assert.AreEqual(4, New OdbcCommand("SELECT COUNT(*) FROM rcpcl.txt", conPlain).ExecuteScalar())
+                             End Using
+                         End Sub)
         CollectionAssert.AreEqual({"1|12-345|False"}, objDest.Rows("SELECT DocID, AssessorNumber, FromReceipt FROM AssessorNumbers"))
     End Sub
 
-    ''' <summary>Syvarel: a row per document; a missing document is created, pages are copied and a redaction replaces its page.</summary>
-    <Test>
+    ''' <summary>
+    ''' Syvarel: a row per document; a missing document is created, pages are copied and a redaction
+    ''' replaces its page. Run day-first, where the created document's dates must still read as today.
+    ''' </summary>
+    <Test, SetCulture("en-GB")>
     Public Sub ConvertImagesSyvarelCopiesPagesAppliesRedactionsAndCreatesMissingDocuments()
         Dim objDest As New Destination
         objDest.AddDocument("1001", #3/5/2001#, "100", "15")
@@ -139,6 +149,11 @@ Public Class ConversionTests
         Assert.IsTrue(IO.File.Exists(IO.Path.Combine(strImages, "AB1001.001")))
         CollectionAssert.AreEqual({"CONVERTED"}, objDest.Rows("SELECT i.[Name] FROM DocInstruments di JOIN Instruments i ON i.InstrumentID = di.InstrumentID " & _
                                                               "JOIN Documents d ON d.DocID = di.DocID WHERE d.DocNumber = '1004'"))
+        Dim strToday As String = Date.Today.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture)
+        For Each strDate As String In objDest.Rows("SELECT d.CreateDateTime, e.EventDateTime FROM Documents d JOIN EventLog e ON e.ItemID = d.DocID " & _
+                                                    "WHERE d.DocNumber = '1004' AND e.Title = 'Document Created'")(0).Split("|"c)
+            StringAssert.StartsWith(strToday, strDate)
+        Next
     End Sub
 
     ''' <summary>Plain image lists: each file in the folder leads to its set's first page in rvabrep.csv; pages are moved.</summary>
@@ -154,18 +169,50 @@ Public Class ConversionTests
         Assert.IsFalse(IO.File.Exists(IO.Path.Combine(strImages, "AB1001.001")))
     End Sub
 
-    ''' <summary>Cyririo: each *.000 list is copied to .txt with its schema.ini section and queried; listed TIFs are moved by date.</summary>
+    ''' <summary>
+    ''' What the image conversions can't place stays in the source folder: a redaction whose page is
+    ''' locked in the destination, and the pages of a document the destination refuses to create.
+    ''' </summary>
+    <Test>
+    Public Sub ImageConversionsKeepTheFilesTheyCouldNotPlace()
+        Dim objDest As New Destination
+        objDest.AddDocument("1001", #3/5/2001#, "100", "15")
+        ' The stand-in runs SQLite, so the refusal is a SQLite trigger.
+        objDest.Execute("CREATE TRIGGER RefuseDocuments BEFORE INSERT ON Documents BEGIN SELECT RAISE(ABORT, 'refused'); END")
+        Dim strLocked As String = IO.Path.Combine(objDest.ResourcePath, "Images", "Land", "2001", "Mar", "05", "1001-0002.tif")
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(strLocked))
+        IO.File.WriteAllText(strLocked, "viewed")
+        Dim strSyvarel As String = ImageFolder("AB1001.001", "AB1001.002", "AB1004.001", "redac/R1001.002")
+        Dim strImages As String = ImageFolder("AB1001.001", "AB1001.002", "redac/R1001.002")
+        Using fsViewer As New IO.FileStream(strLocked, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.None)
+            Convert(objDest, Sub(frm, conSrc, conDest) frm.ConvertImagesSyvarel(conSrc, conDest), strImages:=strSyvarel, bolCopy:=True)
+            Convert(objDest, Sub(frm, conSrc, conDest) frm.ConvertImages(conSrc, conDest), strImages:=strImages)
+        End Using
+        Assert.IsTrue(IO.File.Exists(IO.Path.Combine(strSyvarel, "redac", "R1001.002")))
+        Assert.IsTrue(IO.File.Exists(IO.Path.Combine(strImages, "redac", "R1001.002")))
+        CollectionAssert.AreEqual({"1|1001-0001.tif", "1|1001-0002.tif"}, objDest.Rows("SELECT DocID, FileName FROM Images ORDER BY ImageID"))
+    End Sub
+
+    ''' <summary>
+    ''' Cyririo: each *.000 list is copied to .txt with its schema.ini section and queried; the TIFs
+    ''' beside each list, in the top folder or a subfolder, are moved by date.
+    ''' </summary>
     <Test>
     Public Sub ConvertImagesCyririoWYMovesListedImagesIntoTheirDateFolders()
         Dim objDest As New Destination
         objDest.AddDocument("1001", #3/5/2001#, "100", "15")
+        objDest.AddDocument("1002", #3/5/2001#, "100", "16")
         Dim strImages As String = ImageFolder("IMG1.TIF", "IMG2.TIF")
         IO.File.WriteAllLines(IO.Path.Combine(strImages, "BOOK1.000"), _
             {"a,b,1001,d,100,f,15,h,i,j,k,l,m,n,o,p,20010305,IMG1.TIF", "a,b,1001,d,100,f,15,h,i,j,k,l,m,n,o,p,20010305,IMG2.TIF"})
+        IO.Directory.CreateDirectory(IO.Path.Combine(strImages, "BATCH2"))
+        IO.File.WriteAllText(IO.Path.Combine(strImages, "BATCH2", "IMG1.TIF"), "BATCH2/IMG1.TIF")
+        IO.File.WriteAllLines(IO.Path.Combine(strImages, "BATCH2", "BOOK2.000"), {"a,b,1002,d,100,f,16,h,i,j,k,l,m,n,o,p,20010305,IMG1.TIF"})
         Convert(objDest, Sub(frm, conSrc, conDest) frm.ConvertImagesCyririoWY(conSrc, conDest), strSource:=strImages, strImages:=strImages)
-        CollectionAssert.AreEqual({"1|1|Land\2001\Mar\05|1001-0001.tif", "1|2|Land\2001\Mar\05|1001-0002.tif"}, _
+        CollectionAssert.AreEqual({"1|1|Land\2001\Mar\05|1001-0001.tif", "1|2|Land\2001\Mar\05|1001-0002.tif", "2|1|Land\2001\Mar\05|1002-0001.tif"}, _
             objDest.Rows("SELECT DocID, PageNumber, RelativePath, FileName FROM Images ORDER BY ImageID"))
         Assert.AreEqual("IMG2.TIF", StoredImage(objDest, "1001-0002.tif"))
+        Assert.AreEqual("BATCH2/IMG1.TIF", StoredImage(objDest, "1002-0001.tif"))
         StringAssert.Contains("[BOOK1.txt]", IO.File.ReadAllText(IO.Path.Combine(strImages, "schema.ini")))
     End Sub
 
