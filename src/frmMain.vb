@@ -10,15 +10,14 @@ Partial Public Class frmMain
     Inherits System.Windows.Forms.Form
 
     Dim mWarning As Boolean
-    Private a As DateTime
     Friend WithEvents cboDepartments As System.Windows.Forms.ComboBox
     Friend WithEvents txtStartDoc As System.Windows.Forms.TextBox
 
     Public Sub ConvertDocs(ByVal conSrc As Odbc.OdbcConnection, _
                            ByVal conDest As SqlClient.SqlConnection)
 
-        Dim cmdFoxPro As New OdbcCommand
-        Dim cmdFoxPro2 As New OdbcCommand
+        Dim cmdSource As New OdbcCommand
+        Dim cmdComments As New OdbcCommand
         Dim cmdSQL As New SqlCommand
         Dim adp As New OdbcDataAdapter
         Dim datRead As OdbcDataReader
@@ -113,7 +112,7 @@ Partial Public Class frmMain
         Dim strChargeName As String
         Dim strAssignAdd1 As String
         Dim strAssignAdd2 As String
-        Dim strAssignCSZ As String
+        Dim strReturnToState As String
         Dim strReturnTo As String
         Dim strCheckNumber As String
         Dim decAmount As Decimal
@@ -166,8 +165,8 @@ Partial Public Class frmMain
 
         ' ---- Assign the ODBC connection to the appropriate command objects.
 
-        cmdFoxPro.Connection = conSrc
-        cmdFoxPro2.Connection = conSrc
+        cmdSource.Connection = conSrc
+        cmdComments.Connection = conSrc
 
         cmdSQL.Connection = conDest
 
@@ -199,9 +198,9 @@ Partial Public Class frmMain
             ' ---- Create a select statement to retrieve the current record 
             '      from DMS.
 
-            cmdFoxPro.CommandText = strCmdText
+            cmdSource.CommandText = strCmdText
 
-            adp.SelectCommand = cmdFoxPro
+            adp.SelectCommand = cmdSource
 
             ' Fill runs the query once to fill dtb for the row count. ExecuteReader below runs the
             ' same query a second time to stream the rows.
@@ -212,7 +211,7 @@ Partial Public Class frmMain
 
             lintTotRecCount = dtb.Rows.Count
 
-            datRead = cmdFoxPro.ExecuteReader
+            datRead = cmdSource.ExecuteReader
 
             ' One row per pass becomes one document. The LEFT JOINs keep documents that have no
             ' ReturnTo or Mortgage row, and those columns then read as DBNull.
@@ -225,12 +224,6 @@ Partial Public Class frmMain
                 ' strCurBlock holds the source column currently being read.
                 strCurBlock = "DocNo"
                 strDocNum = String.Empty
-                If Not IsDBNull(datRead(strCurBlock)) Then
-
-                    strDocNum = Trim(datRead(strCurBlock))
-
-                End If
-
                 If Not IsDBNull(datRead(strCurBlock)) Then
 
                     strDocNum = Trim(datRead(strCurBlock))
@@ -269,8 +262,8 @@ Partial Public Class frmMain
                 Dim RecordingDate As String
                 Dim RecordingTime As String
                 Dim RecordingAmPm As String
-                Dim RecordingDateTme As DateTime
-                Dim RecordingDateTmeString As String
+                Dim RecordingDateTime As DateTime
+                Dim RecordingDateTimeString As String
 
                 RecordingDate = String.Empty
                 If Not IsDBNull(datRead(strCurBlock)) Then
@@ -292,8 +285,8 @@ Partial Public Class frmMain
                     ' TimeValue parses it, and ToLongTimeString writes it back in the current
                     ' culture, e.g. "8:47:00 AM".
                     RecordingTime = RecordingTime.Replace(".", ":")   ' 8.47 -> 08:47
-                    RecordingDateTme = TimeValue(RecordingTime)     ' into military times
-                    RecordingTime = RecordingDateTme.ToLongTimeString()     ' back to am/pm
+                    RecordingDateTime = TimeValue(RecordingTime)     ' into military times
+                    RecordingTime = RecordingDateTime.ToLongTimeString()     ' back to am/pm
                     RecordingDate = RecordingDate + " " + RecordingTime
                 End If
 
@@ -439,12 +432,12 @@ Partial Public Class frmMain
 
                 '-----RETURN STATE
                 strCurBlock = "ReturnState"
-                strAssignCSZ = String.Empty
+                strReturnToState = String.Empty
                 If Not String.IsNullOrEmpty(strCurBlock) Then
 
                     If Not IsDBNull(datRead(strCurBlock)) Then
 
-                        strAssignCSZ = Trim(datRead(strCurBlock))
+                        strReturnToState = Trim(datRead(strCurBlock))
 
                     End If
 
@@ -452,7 +445,7 @@ Partial Public Class frmMain
 
                     recDataItem.DataType = ConvertedDataType.String
                     recDataItem.FieldName = "ReturnState"
-                    recDataItem.SingleValue = strAssignCSZ
+                    recDataItem.SingleValue = strReturnToState
 
                     recDataItems.Add(recDataItem)
 
@@ -675,9 +668,9 @@ Partial Public Class frmMain
                              "AND Type IN('0','1') " & _
                              "ORDER BY Type, Seq"
 
-                cmdFoxPro2.CommandText = strCmdText
+                cmdComments.CommandText = strCmdText
 
-                adp.SelectCommand = cmdFoxPro2
+                adp.SelectCommand = cmdComments
 
                 adp.Fill(dtbComments)
 
@@ -843,8 +836,8 @@ Partial Public Class frmMain
                 docDocument.ReturnZip = clnDoc.ReturnZip
                 docDocument.FileNumber = String.Empty
                 docDocument.OldDocNumber = String.Empty
-                docDocument.Paid = CDec(0)
-                docDocument.eVendorID = CInt(0)
+                docDocument.Paid = 0
+                docDocument.eVendorID = 0
                 docDocument.ReceivedFrom = String.Empty
                 docDocument.TitleNumber = String.Empty
                 docDocument.ReleasedBy = String.Empty
@@ -1013,8 +1006,8 @@ Partial Public Class frmMain
             ' caller and stay open.
             datRead.Close()
 
-            cmdFoxPro.Dispose()
-            cmdFoxPro2.Dispose()
+            cmdSource.Dispose()
+            cmdComments.Dispose()
             cmdSQL.Dispose()
 
         End If
