@@ -87,11 +87,11 @@ Partial Public Class frmMain
                     docNumber = Trim(CStr(dr(fieldName)))
                 End If
             End If
-            Dim numericDirty As New DirtyFieldData
-            numericDirty.DataType = ConvertedDataType.String
-            numericDirty.FieldName = "DocNumber"
-            numericDirty.SingleValue = docNumber
-            dirtyFields.Add(numericDirty)
+            Dim dirtyField As New DirtyFieldData
+            dirtyField.DataType = ConvertedDataType.String
+            dirtyField.FieldName = "DocNumber"
+            dirtyField.SingleValue = docNumber
+            dirtyFields.Add(dirtyField)
             ' A docID of zero or less means the document was not found in this department. Such a
             ' row is logged instead of stored.
             Dim docID As Integer = modConversion.GetDocID(conDest, docNumber, departmentID)
@@ -114,13 +114,13 @@ Partial Public Class frmMain
 
             'Next, the prefix.
             fieldName = "Prefix"
-            Dim bucket As String = String.Empty
+            Dim prefix As String = String.Empty
 
             If Not IsDBNull(dr(fieldName)) Then
-                bucket = Trim(CStr(dr(fieldName)))
+                prefix = Trim(CStr(dr(fieldName)))
             End If
-            If Not String.IsNullOrEmpty(bucket) Then
-                otherNames = otherNames & bucket
+            If Not String.IsNullOrEmpty(prefix) Then
+                otherNames = otherNames & prefix
             End If
 
             'Next, the first name.
@@ -178,11 +178,11 @@ Partial Public Class frmMain
             'Place the lastName front and center
             If Not String.IsNullOrEmpty(otherNames) Then partyName = partyName & ", " & otherNames
 
-            numericDirty = New DirtyFieldData
-            numericDirty.DataType = ConvertedDataType.String
-            numericDirty.FieldName = "PartyName"
-            numericDirty.SingleValue = partyName
-            dirtyFields.Add(numericDirty)
+            dirtyField = New DirtyFieldData
+            dirtyField.DataType = ConvertedDataType.String
+            dirtyField.FieldName = "PartyName"
+            dirtyField.SingleValue = partyName
+            dirtyFields.Add(dirtyField)
 
             ' Names are numbered from 1 within each document. The counter goes up before the docID
             ' check, but every row of a document gets the same docID, so a found document keeps an
@@ -193,18 +193,18 @@ Partial Public Class frmMain
             End If
             previousSortOrder += 1
 
-            numericDirty = New DirtyFieldData
-            numericDirty.DataType = ConvertedDataType.Numeric
-            numericDirty.FieldName = "SortOrder"
-            numericDirty.SingleValue = CStr(previousSortOrder)
-            dirtyFields.Add(numericDirty)
+            dirtyField = New DirtyFieldData
+            dirtyField.DataType = ConvertedDataType.Numeric
+            dirtyField.FieldName = "SortOrder"
+            dirtyField.SingleValue = CStr(previousSortOrder)
+            dirtyFields.Add(dirtyField)
 
-            numericDirty = New DirtyFieldData
-            numericDirty.DataType = ConvertedDataType.Numeric
-            numericDirty.FieldName = "PartyType"
+            dirtyField = New DirtyFieldData
+            dirtyField.DataType = ConvertedDataType.Numeric
+            dirtyField.FieldName = "PartyType"
             ' Grantor source types 1, 3 and 5 are all stored as party type 1.
-            numericDirty.SingleValue = CStr(1)
-            dirtyFields.Add(numericDirty)
+            dirtyField.SingleValue = "1"
+            dirtyFields.Add(dirtyField)
 
             Dim partyData = PartyTextCleaner.Clean(dirtyFields)
 
@@ -264,11 +264,11 @@ Partial Public Class frmMain
                     docNumber = Trim(CStr(dr(fieldName)))
                 End If
             End If
-            Dim numericDirty As New DirtyFieldData
-            numericDirty.DataType = ConvertedDataType.String
-            numericDirty.FieldName = "DocNumber"
-            numericDirty.SingleValue = docNumber
-            dirtyFields.Add(numericDirty)
+            Dim dirtyField As New DirtyFieldData
+            dirtyField.DataType = ConvertedDataType.String
+            dirtyField.FieldName = "DocNumber"
+            dirtyField.SingleValue = docNumber
+            dirtyFields.Add(dirtyField)
             Dim docID As Integer = modConversion.GetDocID(conDest, docNumber, departmentID)
 
             'Get the LastName. This is the only field that is required for grantor/grantee names
@@ -287,13 +287,13 @@ Partial Public Class frmMain
 
             'Next, the prefix.
             fieldName = "Prefix"
-            Dim bucket As String = String.Empty
+            Dim prefix As String = String.Empty
 
             If Not IsDBNull(dr(fieldName)) Then
-                bucket = Trim(CStr(dr(fieldName)))
+                prefix = Trim(CStr(dr(fieldName)))
             End If
-            If Not String.IsNullOrEmpty(bucket) Then
-                otherNames = otherNames & bucket
+            If Not String.IsNullOrEmpty(prefix) Then
+                otherNames = otherNames & prefix
             End If
 
             'Next, the first name.
@@ -351,11 +351,11 @@ Partial Public Class frmMain
             'Place the lastName front and center
             If Not String.IsNullOrEmpty(otherNames) Then partyName = partyName & ", " & otherNames
 
-            numericDirty = New DirtyFieldData
-            numericDirty.DataType = ConvertedDataType.String
-            numericDirty.FieldName = "PartyName"
-            numericDirty.SingleValue = partyName
-            dirtyFields.Add(numericDirty)
+            dirtyField = New DirtyFieldData
+            dirtyField.DataType = ConvertedDataType.String
+            dirtyField.FieldName = "PartyName"
+            dirtyField.SingleValue = partyName
+            dirtyFields.Add(dirtyField)
 
             If docNumber <> previousDocNumber Then
                 'Reset the sort order
@@ -363,18 +363,18 @@ Partial Public Class frmMain
             End If
             previousGranteeSortOrder += 1
 
-            numericDirty = New DirtyFieldData
-            numericDirty.DataType = ConvertedDataType.Numeric
-            numericDirty.FieldName = "SortOrder"
-            numericDirty.SingleValue = CStr(previousGranteeSortOrder)
-            dirtyFields.Add(numericDirty)
+            dirtyField = New DirtyFieldData
+            dirtyField.DataType = ConvertedDataType.Numeric
+            dirtyField.FieldName = "SortOrder"
+            dirtyField.SingleValue = CStr(previousGranteeSortOrder)
+            dirtyFields.Add(dirtyField)
 
-            numericDirty = New DirtyFieldData
-            numericDirty.DataType = ConvertedDataType.Numeric
-            numericDirty.FieldName = "PartyType"
+            dirtyField = New DirtyFieldData
+            dirtyField.DataType = ConvertedDataType.Numeric
+            dirtyField.FieldName = "PartyType"
             ' Grantee source types 2, 4 and 6 are all stored as party type 2.
-            numericDirty.SingleValue = CStr(2)
-            dirtyFields.Add(numericDirty)
+            dirtyField.SingleValue = "2"
+            dirtyFields.Add(dirtyField)
 
             Dim partyData = PartyTextCleaner.Clean(dirtyFields)
 
