@@ -103,7 +103,7 @@ Partial Public Class frmMain
 
             ' Each entry pairs a FieldName with its raw text and a data type. The cleaner receives
             ' the whole list at once, so the FieldName strings must stay as spelled.
-            Dim _lstDiscrepairRaw As List(Of DirtyFieldData) = New List(Of DirtyFieldData)
+            Dim _lstLicenseDirtyRaw As List(Of DirtyFieldData) = New List(Of DirtyFieldData)
 
             Dim _currentDirty As DirtyFieldData = Nothing
 
@@ -113,37 +113,37 @@ Partial Public Class frmMain
             ' the parents.
             _currentDirty.FieldName = "DocNumber"
             _currentDirty.SingleValue = sDocIDValue
-            _lstDiscrepairRaw.Add(_currentDirty)
+            _lstLicenseDirtyRaw.Add(_currentDirty)
 
             _currentDirty = New DirtyFieldData()
             _currentDirty.DataType = ConvertedDataType.Date
             _currentDirty.FieldName = "ApplicationDate"
             _currentDirty.SingleValue = sApplDateValue
-            _lstDiscrepairRaw.Add(_currentDirty)
+            _lstLicenseDirtyRaw.Add(_currentDirty)
 
             _currentDirty = New DirtyFieldData()
             _currentDirty.DataType = ConvertedDataType.Date
             _currentDirty.FieldName = "MarriageDate"
             _currentDirty.SingleValue = sEffectDateValue
-            _lstDiscrepairRaw.Add(_currentDirty)
+            _lstLicenseDirtyRaw.Add(_currentDirty)
 
             _currentDirty = New DirtyFieldData()
             _currentDirty.DataType = ConvertedDataType.Date
             _currentDirty.FieldName = "IssueDate"
             _currentDirty.SingleValue = sIssueDateValue
-            _lstDiscrepairRaw.Add(_currentDirty)
+            _lstLicenseDirtyRaw.Add(_currentDirty)
 
             _currentDirty = New DirtyFieldData()
             _currentDirty.DataType = ConvertedDataType.Date
             _currentDirty.FieldName = "RecordedDate"
             _currentDirty.SingleValue = sRecordedDateValue
-            _lstDiscrepairRaw.Add(_currentDirty)
+            _lstLicenseDirtyRaw.Add(_currentDirty)
 
             _currentDirty = New DirtyFieldData()
             _currentDirty.DataType = ConvertedDataType.String
             _currentDirty.FieldName = "CeremonyType"
             _currentDirty.SingleValue = sCeremonyTypeValue
-            _lstDiscrepairRaw.Add(_currentDirty)
+            _lstLicenseDirtyRaw.Add(_currentDirty)
 
             Dim sRelationship As String = "Relationship"
             Dim sRelationshipValue As String = String.Empty
@@ -160,7 +160,7 @@ Partial Public Class frmMain
             _currentDirty.DataType = ConvertedDataType.String
             _currentDirty.FieldName = "HowRelated"
             _currentDirty.SingleValue = sRelationshipValue
-            _lstDiscrepairRaw.Add(_currentDirty)
+            _lstLicenseDirtyRaw.Add(_currentDirty)
 
 
             Dim sCeremonyCounty As String = "Ceremony: County"
@@ -179,14 +179,14 @@ Partial Public Class frmMain
             _currentDirty.DataType = ConvertedDataType.String
             _currentDirty.FieldName = "CeremonyCounty"
             _currentDirty.SingleValue = sCeremonyCountyValue
-            _lstDiscrepairRaw.Add(_currentDirty)
+            _lstLicenseDirtyRaw.Add(_currentDirty)
 
 
             _currentDirty = New DirtyFieldData()
             _currentDirty.DataType = ConvertedDataType.String
             _currentDirty.FieldName = "CeremonyCity"
             _currentDirty.SingleValue = sCeremonyCityValue
-            _lstDiscrepairRaw.Add(_currentDirty)
+            _lstLicenseDirtyRaw.Add(_currentDirty)
 
             Dim sResidenceStreet As String = "Post Marriage: Street Address"
             Dim sResidenceStreetValue As String = String.Empty
@@ -216,25 +216,25 @@ Partial Public Class frmMain
             _currentDirty.DataType = ConvertedDataType.String
             _currentDirty.FieldName = "ResidenceStreet"
             _currentDirty.SingleValue = sResidenceStreetValue
-            _lstDiscrepairRaw.Add(_currentDirty)
+            _lstLicenseDirtyRaw.Add(_currentDirty)
 
             _currentDirty = New DirtyFieldData()
             _currentDirty.DataType = ConvertedDataType.String
             _currentDirty.FieldName = "ResidenceCity"
             _currentDirty.SingleValue = sResidenceCityValue
-            _lstDiscrepairRaw.Add(_currentDirty)
+            _lstLicenseDirtyRaw.Add(_currentDirty)
 
             _currentDirty = New DirtyFieldData()
             _currentDirty.DataType = ConvertedDataType.String
             _currentDirty.FieldName = "ResidenceState"
             _currentDirty.SingleValue = sResidenceStateValue
-            _lstDiscrepairRaw.Add(_currentDirty)
+            _lstLicenseDirtyRaw.Add(_currentDirty)
 
             _currentDirty = New DirtyFieldData()
             _currentDirty.DataType = ConvertedDataType.String
             _currentDirty.FieldName = "ResidenceZip"
             _currentDirty.SingleValue = sResidenceZipCodeValue
-            _lstDiscrepairRaw.Add(_currentDirty)
+            _lstLicenseDirtyRaw.Add(_currentDirty)
 
 
             ' The status shows the raw user doc number before cleaning. If the run stops, the last
@@ -242,7 +242,7 @@ Partial Public Class frmMain
             UpdateStatus("Converting marriage license " & sDocIDValue, False)
 
             Dim _cleanedUp As CleanedUpMarriageLicense
-            _cleanedUp = MarriageLicenseTextCleaner.Clean(_lstDiscrepairRaw)
+            _cleanedUp = MarriageLicenseTextCleaner.Clean(_lstLicenseDirtyRaw)
 
             Dim _license As ConversionStorage.Domain.MarriageLicense
             Dim _lstLicenseEntities As List(Of ConversionStorage.Domain.MarriageLicense) = New List(Of ConversionStorage.Domain.MarriageLicense)
@@ -481,10 +481,10 @@ Partial Public Class frmMain
             _lstPartyDirtyRaw.Add(_currentDirty)
 
             ' clean up party text
-            Dim _partyDataRaw As CleanedUpMarriageParty
+            Dim _cleanedUpParty As CleanedUpMarriageParty
             ' The bride and groom lists use the same field names, so one cleaner serves both. Only
             ' the Type entry tells them apart.
-            _partyDataRaw = MarriagePartyTextCleaner.Clean(_lstPartyDirtyRaw)
+            _cleanedUpParty = MarriagePartyTextCleaner.Clean(_lstPartyDirtyRaw)
 
             '' create domain object
             Dim _party As ConversionStorage.Domain.MarriageParty
@@ -492,57 +492,57 @@ Partial Public Class frmMain
 
             ' get end reason ID for previous marriage
             Dim nEndReasonID As Integer
-            nEndReasonID = GetEndReasonID(conDest, _partyDataRaw.PreviousEndReason)
+            nEndReasonID = GetEndReasonID(conDest, _cleanedUpParty.PreviousEndReason)
             ' A 0 ID means no match, so the reason text is inserted as a new active row and looked
             ' up again. The second lookup must match the text just inserted, or the party keeps
             ' EndReasonID 0. Each new text is added once, and later parties find it on the first
             ' lookup.
             If nEndReasonID = 0 Then
                 ' end reason is not defined in table or not matched, add the new value
-                sSql = "INSERT INTO MarriageEndReasons ([Reason], [Active]) VALUES ('" & SqlSafe(_partyDataRaw.PreviousEndReason) & "', 1)"
+                sSql = "INSERT INTO MarriageEndReasons ([Reason], [Active]) VALUES ('" & SqlSafe(_cleanedUpParty.PreviousEndReason) & "', 1)"
                 cmdInsertNames.CommandText = sSql
                 cmdInsertNames.ExecuteNonQuery()
-                nEndReasonID = GetEndReasonID(conDest, _partyDataRaw.PreviousEndReason)
+                nEndReasonID = GetEndReasonID(conDest, _cleanedUpParty.PreviousEndReason)
             End If
 
             ' get race ID
             Dim nRaceID As Integer
-            nRaceID = GetRaceID(conDest, _partyDataRaw.Race)
+            nRaceID = GetRaceID(conDest, _cleanedUpParty.Race)
             ' Same insert-then-lookup as the end reason. A race seen for the first time becomes a
             ' new active row in MarriageRaces, and later parties with that text reuse its ID.
             If nRaceID = 0 Then
                 ' race not defined or matched, add the new value
-                sSql = "INSERT INTO MarriageRaces ([Race], [Active]) VALUES ('" & SqlSafe(_partyDataRaw.Race) & "', 1)"
+                sSql = "INSERT INTO MarriageRaces ([Race], [Active]) VALUES ('" & SqlSafe(_cleanedUpParty.Race) & "', 1)"
                 cmdInsertNames.CommandText = sSql
                 cmdInsertNames.ExecuteNonQuery()
-                nRaceID = GetRaceID(conDest, _partyDataRaw.Race)
+                nRaceID = GetRaceID(conDest, _cleanedUpParty.Race)
             End If
 
             _party = New ConversionStorage.Domain.MarriageParty
             With _party
                 .LicenseID = nLicenseID
-                .Type = _partyDataRaw.PartyType
+                .Type = _cleanedUpParty.PartyType
                 ' The previous name wins when present, and the post-marriage name fills in only
                 ' when it is empty. Last, first and middle are each chosen on their own. A party
                 ' can therefore get a previous last name together with a post-marriage first name.
-                .LastName = If(String.IsNullOrEmpty(_partyDataRaw.PrevLastName), _partyDataRaw.AltLastName, _partyDataRaw.PrevLastName)
-                .FirstName = If(String.IsNullOrEmpty(_partyDataRaw.PrevFirstName), _partyDataRaw.AltFirstName, _partyDataRaw.PrevFirstName)
-                .MiddleName = If(String.IsNullOrEmpty(_partyDataRaw.PrevMiddleName), _partyDataRaw.AltMiddleName, _partyDataRaw.PrevMiddleName)
-                .MarrigeCount = _partyDataRaw.MarriageCount
+                .LastName = If(String.IsNullOrEmpty(_cleanedUpParty.PrevLastName), _cleanedUpParty.AltLastName, _cleanedUpParty.PrevLastName)
+                .FirstName = If(String.IsNullOrEmpty(_cleanedUpParty.PrevFirstName), _cleanedUpParty.AltFirstName, _cleanedUpParty.PrevFirstName)
+                .MiddleName = If(String.IsNullOrEmpty(_cleanedUpParty.PrevMiddleName), _cleanedUpParty.AltMiddleName, _cleanedUpParty.PrevMiddleName)
+                .MarrigeCount = _cleanedUpParty.MarriageCount
                 ' Fields the source does not carry are set to empty strings or 0 rather than left
                 ' as Nothing.
                 .CourtType = String.Empty
-                .ResidenceCounty = _partyDataRaw.County
-                .BirthPlace = _partyDataRaw.BirthPlace
+                .ResidenceCounty = _cleanedUpParty.County
+                .BirthPlace = _cleanedUpParty.BirthPlace
                 .RaceID = nRaceID
-                .DateEnded = _partyDataRaw.DateEnded
+                .DateEnded = _cleanedUpParty.DateEnded
                 .EndReasonID = nEndReasonID
                 .MaidenName = String.Empty
                 .MaritalStatus = String.Empty
                 .ProofDescription = String.Empty
                 .MaritalStatusID = 0
                 .SSN = String.Empty
-                .PreviousMarriageLocation = _partyDataRaw.PreviousMarriageLocation
+                .PreviousMarriageLocation = _cleanedUpParty.PreviousMarriageLocation
                 .FatherBirthLocation = String.Empty
                 .FatherName = String.Empty
                 .FatherPOB = 0
@@ -558,11 +558,11 @@ Partial Public Class frmMain
                 .BirthName = String.Empty
                 ' The post-marriage names are also stored unchanged in the Alt fields, whatever
                 ' was chosen for the main name fields.
-                .AltFirstName = _partyDataRaw.AltFirstName
-                .AltMiddleName = _partyDataRaw.AltMiddleName
-                .AltLastName = _partyDataRaw.AltLastName
-                .FelonyLocation = _partyDataRaw.FelonlyLocation
-                .HasFelonyConviction = _partyDataRaw.HasFelonyConviction
+                .AltFirstName = _cleanedUpParty.AltFirstName
+                .AltMiddleName = _cleanedUpParty.AltMiddleName
+                .AltLastName = _cleanedUpParty.AltLastName
+                .FelonyLocation = _cleanedUpParty.FelonlyLocation
+                .HasFelonyConviction = _cleanedUpParty.HasFelonyConviction
             End With
 
             _lstParties.Add(_party)
@@ -580,51 +580,51 @@ Partial Public Class frmMain
             ' Each query fills a new DataTable because Fill appends rows to the table it is given.
             ' Reusing one table would insert the bride's fathers again under her mothers and under
             ' the groom.
-            Dim dt1 As New DataTable
+            Dim dtBrideFathers As New DataTable
             ' Section 2 rows are attached to the bride's party ID, and section 1 rows further down
             ' to the groom's. Rows with rec_type 'F' are inserted with parent Type 1, and 'M' rows
             ' with Type 2.
             sSql = "SELECT * FROM VS_PARTY_PARENTS WHERE doc_no = " & nDocNo & " AND section = 2 and rec_type = 'F'"
             cmdParents.CommandText = sSql
             da.SelectCommand = cmdParents
-            da.Fill(dt1)
+            da.Fill(dtBrideFathers)
 
-            For Each drParentData In dt1.Rows
+            For Each drParentData In dtBrideFathers.Rows
                 Dim sFirstName As String = ""
-                Dim sMidleName As String = ""
+                Dim sMiddleName As String = ""
                 Dim sLastName As String = ""
                 If Not IsDBNull(drParentData("FirstName")) Then sFirstName = Trim(drParentData("FirstName"))
-                If Not IsDBNull(drParentData("MiddleName")) Then sMidleName = Trim(drParentData("MiddleName"))
+                If Not IsDBNull(drParentData("MiddleName")) Then sMiddleName = Trim(drParentData("MiddleName"))
                 If Not IsDBNull(drParentData("LastName")) Then sLastName = Trim(drParentData("LastName"))
                 ' A parent row is written only when it has a last name. An empty first or middle
                 ' name is stored as an empty string.
                 If Not String.IsNullOrEmpty(sLastName) Then
                     ' add parent
                     sSql = "INSERT INTO MarriagePartyParents ([PartyID], [FirstName], [MiddleName], [LastName], [Type]) " & _
-                          "VALUES (" & nPartyID & ", '" & SqlSafe(sFirstName) & "', '" & SqlSafe(sMidleName) & "', '" & _
+                          "VALUES (" & nPartyID & ", '" & SqlSafe(sFirstName) & "', '" & SqlSafe(sMiddleName) & "', '" & _
                           SqlSafe(sLastName) & "', " & 1 & ")"
                     cmdInsertNames.CommandText = sSql
                     cmdInsertNames.ExecuteNonQuery()
                 End If
             Next
 
-            Dim dt2 As New DataTable
+            Dim dtBrideMothers As New DataTable
             sSql = "SELECT * FROM VS_PARTY_PARENTS WHERE doc_no = " & nDocNo & " AND section = 2 and rec_type = 'M'"
             cmdParents.CommandText = sSql
             da.SelectCommand = cmdParents
-            da.Fill(dt2)
+            da.Fill(dtBrideMothers)
 
-            For Each drParentData In dt2.Rows
+            For Each drParentData In dtBrideMothers.Rows
                 Dim sFirstName As String = ""
-                Dim sMidleName As String = ""
+                Dim sMiddleName As String = ""
                 Dim sLastName As String = ""
                 If Not IsDBNull(drParentData("FirstName")) Then sFirstName = Trim(drParentData("FirstName"))
-                If Not IsDBNull(drParentData("MiddleName")) Then sMidleName = Trim(drParentData("MiddleName"))
+                If Not IsDBNull(drParentData("MiddleName")) Then sMiddleName = Trim(drParentData("MiddleName"))
                 If Not IsDBNull(drParentData("LastName")) Then sLastName = Trim(drParentData("LastName"))
                 If Not String.IsNullOrEmpty(sLastName) Then
                     ' add parent
                     sSql = "INSERT INTO MarriagePartyParents ([PartyID], [FirstName], [MiddleName], [LastName], [Type]) " & _
-                          "VALUES (" & nPartyID & ", '" & SqlSafe(sFirstName) & "', '" & SqlSafe(sMidleName) & "', '" & _
+                          "VALUES (" & nPartyID & ", '" & SqlSafe(sFirstName) & "', '" & SqlSafe(sMiddleName) & "', '" & _
                           SqlSafe(sLastName) & "', " & 2 & ")"
                     cmdInsertNames.CommandText = sSql
                     cmdInsertNames.ExecuteNonQuery()
@@ -813,8 +813,8 @@ Partial Public Class frmMain
             _lstPartyDirtyRaw2.Add(_currentDirty)
 
             ' clean up party text
-            Dim _partyDataRaw2 As CleanedUpMarriageParty
-            _partyDataRaw2 = MarriagePartyTextCleaner.Clean(_lstPartyDirtyRaw2)
+            Dim _cleanedUpParty2 As CleanedUpMarriageParty
+            _cleanedUpParty2 = MarriagePartyTextCleaner.Clean(_lstPartyDirtyRaw2)
 
             '' create domain object
             Dim _party2 As ConversionStorage.Domain.MarriageParty
@@ -822,46 +822,46 @@ Partial Public Class frmMain
 
             ' get end reason ID for previous marriage
             Dim nEndReason2ID As Integer
-            nEndReason2ID = GetEndReasonID(conDest, _partyDataRaw2.PreviousEndReason)
+            nEndReason2ID = GetEndReasonID(conDest, _cleanedUpParty2.PreviousEndReason)
             If nEndReason2ID = 0 Then
                 ' end reason is not defined in table or not matched, add the new value
-                sSql = "INSERT INTO MarriageEndReasons ([Reason], [Active]) VALUES ('" & SqlSafe(_partyDataRaw2.PreviousEndReason) & "', 1)"
+                sSql = "INSERT INTO MarriageEndReasons ([Reason], [Active]) VALUES ('" & SqlSafe(_cleanedUpParty2.PreviousEndReason) & "', 1)"
                 cmdInsertNames.CommandText = sSql
                 cmdInsertNames.ExecuteNonQuery()
-                nEndReason2ID = GetEndReasonID(conDest, _partyDataRaw2.PreviousEndReason)
+                nEndReason2ID = GetEndReasonID(conDest, _cleanedUpParty2.PreviousEndReason)
             End If
 
             ' get race ID
             Dim nRace2ID As Integer
-            nRace2ID = GetRaceID(conDest, _partyDataRaw2.Race)
+            nRace2ID = GetRaceID(conDest, _cleanedUpParty2.Race)
             If nRace2ID = 0 Then
                 ' race not defined or matched, add the new value
-                sSql = "INSERT INTO MarriageRaces ([Race], [Active]) VALUES ('" & SqlSafe(_partyDataRaw2.Race) & "', 1)"
+                sSql = "INSERT INTO MarriageRaces ([Race], [Active]) VALUES ('" & SqlSafe(_cleanedUpParty2.Race) & "', 1)"
                 cmdInsertNames.CommandText = sSql
                 cmdInsertNames.ExecuteNonQuery()
-                nRace2ID = GetRaceID(conDest, _partyDataRaw2.Race)
+                nRace2ID = GetRaceID(conDest, _cleanedUpParty2.Race)
             End If
 
             _party2 = New ConversionStorage.Domain.MarriageParty
             With _party2
                 .LicenseID = nLicenseID
-                .Type = _partyDataRaw2.PartyType
-                .LastName = If(String.IsNullOrEmpty(_partyDataRaw2.PrevLastName), _partyDataRaw2.AltLastName, _partyDataRaw2.PrevLastName)
-                .FirstName = If(String.IsNullOrEmpty(_partyDataRaw2.PrevFirstName), _partyDataRaw2.AltFirstName, _partyDataRaw2.PrevFirstName)
-                .MiddleName = If(String.IsNullOrEmpty(_partyDataRaw2.PrevMiddleName), _partyDataRaw2.AltMiddleName, _partyDataRaw2.PrevMiddleName)
-                .MarrigeCount = _partyDataRaw2.MarriageCount
+                .Type = _cleanedUpParty2.PartyType
+                .LastName = If(String.IsNullOrEmpty(_cleanedUpParty2.PrevLastName), _cleanedUpParty2.AltLastName, _cleanedUpParty2.PrevLastName)
+                .FirstName = If(String.IsNullOrEmpty(_cleanedUpParty2.PrevFirstName), _cleanedUpParty2.AltFirstName, _cleanedUpParty2.PrevFirstName)
+                .MiddleName = If(String.IsNullOrEmpty(_cleanedUpParty2.PrevMiddleName), _cleanedUpParty2.AltMiddleName, _cleanedUpParty2.PrevMiddleName)
+                .MarrigeCount = _cleanedUpParty2.MarriageCount
                 .CourtType = String.Empty
-                .ResidenceCounty = _partyDataRaw2.County
-                .BirthPlace = _partyDataRaw2.BirthPlace
+                .ResidenceCounty = _cleanedUpParty2.County
+                .BirthPlace = _cleanedUpParty2.BirthPlace
                 .RaceID = nRace2ID
-                .DateEnded = _partyDataRaw2.DateEnded
+                .DateEnded = _cleanedUpParty2.DateEnded
                 .EndReasonID = nEndReason2ID
                 .MaidenName = String.Empty
                 .MaritalStatus = String.Empty
                 .ProofDescription = String.Empty
                 .MaritalStatusID = 0
                 .SSN = String.Empty
-                .PreviousMarriageLocation = _partyDataRaw2.PreviousMarriageLocation
+                .PreviousMarriageLocation = _cleanedUpParty2.PreviousMarriageLocation
                 .FatherBirthLocation = String.Empty
                 .FatherName = String.Empty
                 .FatherPOB = 0
@@ -875,11 +875,11 @@ Partial Public Class frmMain
                 .AltCity = String.Empty
                 .AltCounty = String.Empty
                 .BirthName = String.Empty
-                .AltFirstName = _partyDataRaw2.AltFirstName
-                .AltMiddleName = _partyDataRaw2.AltMiddleName
-                .AltLastName = _partyDataRaw2.AltLastName
-                .FelonyLocation = _partyDataRaw2.FelonlyLocation
-                .HasFelonyConviction = _partyDataRaw2.HasFelonyConviction
+                .AltFirstName = _cleanedUpParty2.AltFirstName
+                .AltMiddleName = _cleanedUpParty2.AltMiddleName
+                .AltLastName = _cleanedUpParty2.AltLastName
+                .FelonyLocation = _cleanedUpParty2.FelonlyLocation
+                .HasFelonyConviction = _cleanedUpParty2.HasFelonyConviction
             End With
 
             _lstParties2.Add(_party2)
@@ -890,48 +890,48 @@ Partial Public Class frmMain
             cmdInsertNames.CommandText = sSql
             Dim nPartyID2 As Integer = Val(cmdInsertNames.ExecuteScalar & "")
 
-            Dim dt12 As New DataTable
+            Dim dtGroomFathers As New DataTable
             ' Section 1 is read for the groom, mirroring section 2 for the bride. Fathers again
             ' get Type 1.
             sSql = "SELECT * FROM VS_PARTY_PARENTS WHERE doc_no = " & nDocNo & " AND section = 1 and rec_type = 'F'"
             cmdParents.CommandText = sSql
             da.SelectCommand = cmdParents
-            da.Fill(dt12)
+            da.Fill(dtGroomFathers)
 
-            For Each drParentData In dt12.Rows
+            For Each drParentData In dtGroomFathers.Rows
                 Dim sFirstName As String = ""
-                Dim sMidleName As String = ""
+                Dim sMiddleName As String = ""
                 Dim sLastName As String = ""
                 If Not IsDBNull(drParentData("FirstName")) Then sFirstName = Trim(drParentData("FirstName"))
-                If Not IsDBNull(drParentData("MiddleName")) Then sMidleName = Trim(drParentData("MiddleName"))
+                If Not IsDBNull(drParentData("MiddleName")) Then sMiddleName = Trim(drParentData("MiddleName"))
                 If Not IsDBNull(drParentData("LastName")) Then sLastName = Trim(drParentData("LastName"))
                 If Not String.IsNullOrEmpty(sLastName) Then
                     ' add parent
                     sSql = "INSERT INTO MarriagePartyParents ([PartyID], [FirstName], [MiddleName], [LastName], [Type]) " & _
-                          "VALUES (" & nPartyID2 & ", '" & SqlSafe(sFirstName) & "', '" & SqlSafe(sMidleName) & "', '" & _
+                          "VALUES (" & nPartyID2 & ", '" & SqlSafe(sFirstName) & "', '" & SqlSafe(sMiddleName) & "', '" & _
                           SqlSafe(sLastName) & "', " & 1 & ")"
                     cmdInsertNames.CommandText = sSql
                     cmdInsertNames.ExecuteNonQuery()
                 End If
             Next
 
-            Dim dt22 As New DataTable
+            Dim dtGroomMothers As New DataTable
             sSql = "SELECT * FROM VS_PARTY_PARENTS WHERE doc_no = " & nDocNo & " AND section = 1 and rec_type = 'M'"
             cmdParents.CommandText = sSql
             da.SelectCommand = cmdParents
-            da.Fill(dt22)
+            da.Fill(dtGroomMothers)
 
-            For Each drParentData In dt22.Rows
+            For Each drParentData In dtGroomMothers.Rows
                 Dim sFirstName As String = ""
-                Dim sMidleName As String = ""
+                Dim sMiddleName As String = ""
                 Dim sLastName As String = ""
                 If Not IsDBNull(drParentData("FirstName")) Then sFirstName = Trim(drParentData("FirstName"))
-                If Not IsDBNull(drParentData("MiddleName")) Then sMidleName = Trim(drParentData("MiddleName"))
+                If Not IsDBNull(drParentData("MiddleName")) Then sMiddleName = Trim(drParentData("MiddleName"))
                 If Not IsDBNull(drParentData("LastName")) Then sLastName = Trim(drParentData("LastName"))
                 If Not String.IsNullOrEmpty(sLastName) Then
                     ' add parent
                     sSql = "INSERT INTO MarriagePartyParents ([PartyID], [FirstName], [MiddleName], [LastName], [Type]) " & _
-                          "VALUES (" & nPartyID2 & ", '" & SqlSafe(sFirstName) & "', '" & SqlSafe(sMidleName) & "', '" & _
+                          "VALUES (" & nPartyID2 & ", '" & SqlSafe(sFirstName) & "', '" & SqlSafe(sMiddleName) & "', '" & _
                           SqlSafe(sLastName) & "', " & 2 & ")"
                     cmdInsertNames.CommandText = sSql
                     cmdInsertNames.ExecuteNonQuery()
