@@ -62,19 +62,19 @@ Partial Public Class frmMain
             Address1 = String.Empty
 
             If Not IsDBNull(drDebtor("Addr1")) Then
-                Address1 = CStr((drDebtor("Addr1")))
+                Address1 = CStr(drDebtor("Addr1"))
             End If
 
             Address2 = String.Empty
 
             If Not IsDBNull(drDebtor("Addr2")) Then
-                Address2 = CStr((drDebtor("Addr2")))
+                Address2 = CStr(drDebtor("Addr2"))
             End If
 
             Address3 = String.Empty
 
             If Not IsDBNull(drDebtor("Addr3")) Then
-                Address3 = CStr((drDebtor("Addr3")))
+                Address3 = CStr(drDebtor("Addr3"))
             End If
 
             ' some address fields have incorrect data
@@ -90,13 +90,13 @@ Partial Public Class frmMain
             City = String.Empty
 
             If Not IsDBNull(drDebtor("City")) Then
-                City = CStr((drDebtor("City") & ""))
+                City = drDebtor("City") & ""
             End If
 
             State = String.Empty
 
             If Not IsDBNull(drDebtor("State")) Then
-                State = CStr((drDebtor("State") & ""))
+                State = drDebtor("State") & ""
             End If
 
             Zip = String.Empty
@@ -275,7 +275,6 @@ Partial Public Class frmMain
             If Zip.Length > 5 Then
                 If Zip.Length = 9 Then
                     Zip = (Zip.Substring(0, 5) & "-") & Microsoft.VisualBasic.Right(Zip, 4)
-                Else
                 End If
 
             End If
@@ -319,14 +318,12 @@ Partial Public Class frmMain
     Public Sub ConvertRelatedDocs(ByVal conSrc As Data.Odbc.OdbcConnection, ByVal conDest As SqlClient.SqlConnection)
 
         Dim cmdSource As New Odbc.OdbcCommand
-        Dim cmdRooks As New Odbc.OdbcCommand
         Dim cmdDestination As New SqlClient.SqlCommand
         Dim daData As New Data.Odbc.OdbcDataAdapter
         Dim tblData As New DataTable
         Dim drData As Data.Odbc.OdbcDataReader
 
         cmdSource.Connection = conSrc
-        cmdRooks.Connection = conSrc
         cmdDestination.Connection = conDest
 
         Dim strSQL As String
@@ -369,7 +366,7 @@ Partial Public Class frmMain
                 RelatedPage = Trim(drData("RelatedPage"))
             End If
 
-            DocID = GetDocID(conDest, DocNumber) & ""
+            DocID = GetDocID(conDest, DocNumber)
             ' The number lookup runs first. Book and page are tried only when that fails and both
             ' are present.
             RelatedDocID = GetDocID(conDest, RelatedDocNumber)
@@ -419,14 +416,12 @@ Partial Public Class frmMain
     Public Sub ConvertAssessorNumbers(ByVal conSrc As Data.Odbc.OdbcConnection, ByVal conDest As SqlClient.SqlConnection)
 
         Dim cmdSource As New Odbc.OdbcCommand
-        Dim cmdRooks As New Odbc.OdbcCommand
         Dim cmdDestination As New SqlClient.SqlCommand
         Dim daData As New Data.Odbc.OdbcDataAdapter
         Dim tblData As New DataTable
         Dim drData As Data.Odbc.OdbcDataReader
 
         cmdSource.Connection = conSrc
-        cmdRooks.Connection = conSrc
         cmdDestination.Connection = conDest
 
         Dim strSQL As String
