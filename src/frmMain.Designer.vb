@@ -41,7 +41,7 @@ Partial Class frmMain
         Me.btnImageBrowse = New System.Windows.Forms.Button()
         Me.radCopy = New System.Windows.Forms.RadioButton()
         Me.radCopySkip = New System.Windows.Forms.RadioButton()
-        Me.RadioButton1 = New System.Windows.Forms.RadioButton()
+        Me.radMove = New System.Windows.Forms.RadioButton()
         Me.chkSearch = New System.Windows.Forms.CheckBox()
         Me.lblConversion = New System.Windows.Forms.Label()
         Me.lstConversions = New System.Windows.Forms.ListBox()
@@ -188,15 +188,15 @@ Partial Class frmMain
         Me.radCopySkip.TabIndex = 10
         Me.radCopySkip.Text = "Copy, skip existing"
         '
-        'RadioButton1
+        'radMove
         '
-        Me.RadioButton1.Checked = True
-        Me.RadioButton1.Location = New System.Drawing.Point(335, 208)
-        Me.RadioButton1.Size = New System.Drawing.Size(60, 17)
-        Me.RadioButton1.Name = "RadioButton1"
-        Me.RadioButton1.TabIndex = 11
-        Me.RadioButton1.TabStop = True
-        Me.RadioButton1.Text = "Move"
+        Me.radMove.Checked = True
+        Me.radMove.Location = New System.Drawing.Point(335, 208)
+        Me.radMove.Size = New System.Drawing.Size(60, 17)
+        Me.radMove.Name = "radMove"
+        Me.radMove.TabIndex = 11
+        Me.radMove.TabStop = True
+        Me.radMove.Text = "Move"
         '
         'chkSearch
         '
@@ -263,7 +263,7 @@ Partial Class frmMain
         Me.Controls.Add(Me.btnImageBrowse)
         Me.Controls.Add(Me.radCopy)
         Me.Controls.Add(Me.radCopySkip)
-        Me.Controls.Add(Me.RadioButton1)
+        Me.Controls.Add(Me.radMove)
         Me.Controls.Add(Me.chkSearch)
         Me.Controls.Add(Me.lblConversion)
         Me.Controls.Add(Me.lstConversions)
@@ -291,7 +291,7 @@ Partial Class frmMain
     Friend WithEvents lblStartDoc As System.Windows.Forms.Label
     Friend WithEvents lblSrcImages As System.Windows.Forms.Label
     Friend WithEvents btnImageBrowse As System.Windows.Forms.Button
-    Friend WithEvents RadioButton1 As System.Windows.Forms.RadioButton
+    Friend WithEvents radMove As System.Windows.Forms.RadioButton
     Friend WithEvents lblConversion As System.Windows.Forms.Label
     Friend WithEvents lstConversions As System.Windows.Forms.ListBox
     Friend WithEvents btnConvert As System.Windows.Forms.Button

@@ -233,7 +233,7 @@ Partial Public Class frmMain
     Sub ConvertImagesSyvarel(ByVal conSrc As Odbc.OdbcConnection, ByVal conDest As SqlConnection)
         Dim sWhereClause As String = String.Empty
         Dim cmdSrc As New Odbc.OdbcCommand
-        Dim cmdRemove As New Odbc.OdbcCommand
+        Dim cmdRedaction As New Odbc.OdbcCommand
         Dim cmdDest As New SqlCommand
         Dim diChildren As IO.DirectoryInfo
         Dim dap As Odbc.OdbcDataAdapter
@@ -284,7 +284,7 @@ Partial Public Class frmMain
         dap = New Odbc.OdbcDataAdapter
         dt = New DataTable
         cmdSrc.Connection = conSrc
-        cmdRemove.Connection = conSrc
+        cmdRedaction.Connection = conSrc
         cmdDest.Connection = conDest
         mWarning = False
         ' get source path of the images
@@ -334,7 +334,7 @@ Partial Public Class frmMain
             sDocNo = Trim(dr("DocNo"))
             ' & "" turns a null TotalPages into "", so Val gives 0 and the page loop below does
             ' not run.
-            iTotalPages = Val((dr("TotalPages") & ""))
+            iTotalPages = Val(dr("TotalPages") & "")
             sImageFile = Trim(dr("ImageFile"))
             iDocID = GetDocID(conDest, sDocNo)
             ' Missing documents are created with record date 1900-01-01, so their images land in
@@ -382,7 +382,7 @@ Partial Public Class frmMain
                     sSQL = "INSERT INTO EventLog ([Title], [UserID], [EventDateTime], [Details], [ItemType], [ItemID], [Workstation]) " &
                         "VALUES ('Document Created', " & 1 & ", @EventDateTime, " &
                                 "'Document was converted into Document Pro.', " &
-                                2 & ", " & iDocID & ", '" & GetMachineName() & "')"
+                                ConversionStorage.Domain.ObjectType.Document & ", " & iDocID & ", '" & GetMachineName() & "')"
                     cmdDest.CommandText = sSQL
                     cmdDest.Parameters.AddWithValue("@EventDateTime", Now)
                     cmdDest.ExecuteNonQuery()
@@ -459,9 +459,9 @@ Partial Public Class frmMain
                 ' the redac folder; a copy that fails is logged and the redacted file kept.
                 sRedacName = String.Empty
                 sSQL = "SELECT RedactName FROM rvvrnpf.csv WHERE OriginalName = '" & Replace(myimgfrom, "'", "''") & "'"
-                cmdRemove.CommandText = sSQL
+                cmdRedaction.CommandText = sSQL
                 ' & "" maps a missing row to "", which means no redaction.
-                sRedacName = cmdRemove.ExecuteScalar & ""
+                sRedacName = cmdRedaction.ExecuteScalar & ""
                 If Not String.IsNullOrEmpty(sRedacName) Then
                     If IO.File.Exists(FilePath & "redac\" & sRedacName) Then
                         ' redact exists, then copy and delete the original original file
@@ -505,7 +505,7 @@ Partial Public Class frmMain
     ''' </summary>
     Sub ConvertImages(ByVal conSrc As Odbc.OdbcConnection, ByVal conDest As SqlConnection)
         Dim cmdSrc As New Odbc.OdbcCommand
-        Dim cmdRemove As New Odbc.OdbcCommand
+        Dim cmdRedaction As New Odbc.OdbcCommand
         Dim cmdDest As New SqlCommand
         Dim diChildren As IO.DirectoryInfo
         Dim dap As New Odbc.OdbcDataAdapter
@@ -529,7 +529,7 @@ Partial Public Class frmMain
         Dim sTextFile As String
 
         cmdSrc.Connection = conSrc
-        cmdRemove.Connection = conSrc
+        cmdRedaction.Connection = conSrc
         cmdDest.Connection = conDest
         mWarning = False
         ' get source path of the images
@@ -582,7 +582,7 @@ Partial Public Class frmMain
             ' go get the rest of the data for the image
             Dim sFile As String
             Dim totPages As Integer = 0
-            Dim theimage As String = ""
+            Dim sDocNo As String = ""
             sSQL = "SELECT * FROM [rvabrep.csv] WHERE ImageFile = '" & Replace(sImageExt, "'", "''") & "'"
             cmdSrc.CommandText = sSQL
             dap.SelectCommand = cmdSrc
@@ -594,11 +594,11 @@ Partial Public Class frmMain
             ' Only the first matching row is used. With no match, totPages stays 0 and no pages
             ' are processed.
             If dr.Read Then
-                totPages = Val((dr("TotalPages") & ""))
-                theimage = Trim(dr("DocNo"))
+                totPages = Val(dr("TotalPages") & "")
+                sDocNo = Trim(dr("DocNo"))
 
             End If
-            iDocID = GetDocID(conDest, theimage)
+            iDocID = GetDocID(conDest, sDocNo)
             dRecordDate = GetRecordDate(conDest, iDocID)
 
             sImageFolder = sDepartment & "\" & Format(dRecordDate, "yyyy\\MMM\\dd")
@@ -609,12 +609,12 @@ Partial Public Class frmMain
                 IO.Directory.CreateDirectory(sImageFileDest)
             End If
             For i = 1 To totPages
-                Dim ss As String = i.ToString
+                Dim strNum As String = i.ToString
                 ' Cutting at the first dot each time lets the name be rebuilt from itself:
                 ' "AB1234.001" becomes "AB1234.002".
-                sImageBase = sImageBase.Substring(0, sImageBase.IndexOf(".") + 1) & ss.PadLeft(3, "0")
-                sNewName = theimage & "-" & ss.PadLeft(4, "0") & ".tif"
-                UpdateStatus("Converting images for doc " & theimage, False)
+                sImageBase = sImageBase.Substring(0, sImageBase.IndexOf(".") + 1) & strNum.PadLeft(3, "0")
+                sNewName = sDocNo & "-" & strNum.PadLeft(4, "0") & ".tif"
+                UpdateStatus("Converting images for doc " & sDocNo, False)
                 ' check to see if the image file exists
                 If IO.File.Exists(FilePath & sImageBase) Then
                     If radCopy.Checked Then
@@ -648,8 +648,8 @@ Partial Public Class frmMain
                     ' As in ConvertImagesSyvarel, the redacted file replaces the page just placed
                     ' and is then deleted from the redac folder.
                     sSQL = "SELECT RedactName FROM rvvrnpf.csv WHERE OriginalName = '" & Replace(sImageBase, "'", "''") & "'"
-                    cmdRemove.CommandText = sSQL
-                    sRedacName = cmdRemove.ExecuteScalar & ""
+                    cmdRedaction.CommandText = sSQL
+                    sRedacName = cmdRedaction.ExecuteScalar & ""
                     If Not String.IsNullOrEmpty(sRedacName) Then
                         If IO.File.Exists(FilePath & "redac\" & sRedacName) Then
                             ' redact exists, then copy and delete the original 
@@ -676,7 +676,7 @@ Partial Public Class frmMain
                     End If
 
                 Else
-                    WriteLogEntry(theimage & "> File not found: " & fiNextChild.FullName)
+                    WriteLogEntry(sDocNo & "> File not found: " & fiNextChild.FullName)
                 End If
             Next
             ' The reader must be closed before the next file's ExecuteReader on the same command.
@@ -710,7 +710,7 @@ Partial Public Class frmMain
 
     End Sub
 
-    Private Sub RadioButton1_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles RadioButton1.CheckedChanged
+    Private Sub radMove_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles radMove.CheckedChanged
 
     End Sub
 
