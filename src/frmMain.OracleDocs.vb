@@ -9,7 +9,7 @@ Imports DocuPro.LegalUtil
 Partial Public Class frmMain
     Inherits Form
 
-#Region " Documents and Document Data (DONE) "
+#Region " Documents and Document Data "
 
     ''' <summary>
     ''' Reads every matching source document in ID order, resolves its creator and last editor to
