@@ -25,7 +25,7 @@ Partial Public Class frmMain
         Dim da As New OdbcDataAdapter
         Dim drSrcPlats As OdbcDataReader
         Dim dtLegals As New DataTable
-        Dim drLegals As DataRow
+        Dim drComment As DataRow
         Dim intDeptID As Integer
         Dim intDocID As Integer
         Dim strDeptName As String
@@ -249,8 +249,8 @@ Partial Public Class frmMain
                         cmdCommentsSelect.CommandText = strSQL
                         da.SelectCommand = cmdCommentsSelect
                         da.Fill(dtComments)
-                        For Each drLegals In dtComments.Rows
-                            strComments = strComments & drLegals.Item("Comment") & " "
+                        For Each drComment In dtComments.Rows
+                            strComments = strComments & drComment.Item("Comment") & " "
                         Next
                         If Not String.IsNullOrEmpty(strNote) Then
                             strNote = strNote & System.Environment.NewLine
@@ -804,8 +804,8 @@ Partial Public Class frmMain
                         cmdCommentsSelect.CommandText = strSQL
                         da.SelectCommand = cmdCommentsSelect
                         da.Fill(dtComments)
-                        For Each drLegals In dtComments.Rows
-                            strComments = strComments & drLegals.Item("Comment") & " "
+                        For Each drComment In dtComments.Rows
+                            strComments = strComments & drComment.Item("Comment") & " "
                         Next
                         If Not String.IsNullOrEmpty(strNote) Then
                             strNote = strNote & System.Environment.NewLine
